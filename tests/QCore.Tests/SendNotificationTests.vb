@@ -1,0 +1,61 @@
+Public Class SendNotificationTests
+    Inherits DatabaseTest
+
+    ' clerk's sales orders follow template 1: stage 10 (approvers one and two), then stage 20
+    ' (approver three).
+    Public Sub New()
+        Query("INSERT INTO users (userID, usercd) VALUES (1, @p0), (2, @p1), (3, @p2), (4, @p3), (5, @p4)",
+              "clerk", "one", "two", "three", "nobody")
+        Query("INSERT INTO appTemplate (wtmCode, conds, isactive) VALUES (1, 'N', 1)")
+        Query("INSERT INTO apptemp1 (wtmCode, userID) VALUES (1, 1)")
+        Query("INSERT INTO apptemp2 (wtmCode, wstCode, SortID) VALUES (1, 10, 1), (1, 20, 2)")
+        Query("INSERT INTO apptemp3 (wtmCode, transType) VALUES (1, @p0)", UserAccess.QObjModules.SalesOrder)
+        Query("INSERT INTO appstage (wstCode, MaxReqr, MaxRejReqr) VALUES (10, 2, 1), (20, 1, 1)")
+        Query("INSERT INTO appstagel (wstCode, userID) VALUES (10, 2), (10, 3), (20, 4)")
+        Query("INSERT INTO menu (menuID, tableHeader) VALUES (@p0, 'salesorder')", UserAccess.QObjModules.SalesOrder)
+        Query("INSERT INTO salesorder (draftNo, documentDate, totalBeforeDiscount, approvalStat) VALUES (@p0, '2026-12-01', 100, 0)", "D1")
+    End Sub
+
+    <Fact>
+    Public Sub NewDraftGoesToEveryStageOneApprover()
+        Assert.Equal(0, Access.SendNotification("clerk", UserAccess.QObjModules.SalesOrder, "D1", "Please approve", DbName))
+
+        Dim sent = Query("SELECT s.*, a.toUserCd, a.Subject, a.UserText, a.fromModuleID FROM appstatus s " &
+                         "JOIN AlertNotification a ON a.WddCode = s.WddCode ORDER BY s.toUserID")
+        Assert.Equal(2, sent.Rows.Count)
+        Assert.Equal(2, Query("SELECT * FROM AlertNotification").Rows.Count)
+        Assert.Equal({"2 one", "3 two"}, sent.Rows.Cast(Of DataRow).Select(Function(r) r("toUserID") & " " & r("toUserCd")))
+        Dim row = sent.Rows(0)
+        Assert.Equal(1, CInt(row("fromuserID")))
+        Assert.Equal(1, CInt(row("WtmCode")))
+        Assert.Equal(10, CInt(row("CurrStep")))
+        Assert.Equal(2, CInt(row("MaxReqr")))
+        Assert.Equal("P", CStr(row("Status")))
+        Assert.Equal(New DateTime(2026, 12, 1), CDate(row("DocDate")))
+        Assert.Equal("Please approve", CStr(row("UserText")))
+        Assert.Equal(CInt(UserAccess.QObjModules.SalesOrder), CInt(row("fromModuleID")))
+
+        Dim header = Query("SELECT approvalStat, noOfStages, currentStage FROM salesorder").Rows(0)
+        Assert.Equal({1, 2, 1}, header.ItemArray.Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
+    Public Sub DraftAtStageOneGoesToStageTwo()
+        Query("UPDATE salesorder SET approvalStat = 1, currentStage = 1")
+        Assert.Equal(0, Access.SendNotification("clerk", UserAccess.QObjModules.SalesOrder, "D1", "Next", DbName))
+
+        Dim sent = Query("SELECT toUserID, CurrStep FROM appstatus")
+        Assert.Equal(1, sent.Rows.Count)
+        Assert.Equal({4, 20}, sent.Rows(0).ItemArray.Select(Function(v) CInt(v)))
+        Assert.Equal(2, CInt(Query("SELECT currentStage FROM salesorder").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub UserWithNoActiveTemplateGetsOneAndNothingIsWritten()
+        Assert.Equal(1, Access.SendNotification("nobody", UserAccess.QObjModules.SalesOrder, "D1", "Please", DbName))
+
+        Assert.Equal(0, Query("SELECT * FROM appstatus").Rows.Count)
+        Assert.Equal(0, Query("SELECT * FROM AlertNotification").Rows.Count)
+        Assert.Equal(0, CInt(Query("SELECT approvalStat FROM salesorder").Rows(0)(0)))
+    End Sub
+End Class
