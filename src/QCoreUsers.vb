@@ -1,11 +1,10 @@
 Option Strict On
 
 ''' <summary>
-''' Users is never created here, so AddUser throws NullReferenceException unless a list is assigned
-''' first.
+''' Users holds the users that AddUser adds, in the order given.
 ''' </summary>
 Public Class QCoreUsers
-    Public Users As IList(Of User)
+    Public Users As IList(Of User) = New List(Of User)
 
     ''' <summary>
     ''' userCD and usernm arrive as Decimal and are stored as their string form.
