@@ -2,10 +2,10 @@ Public Class GetUserAccessTests
     Inherits DatabaseTest
 
     Public Sub New()
-        Query("INSERT INTO roles (roleID) VALUES (1)")
-        Query("INSERT INTO users (userID, usercd, roleID) VALUES (1, @p0, 1)", "clerk")
-        Query("INSERT INTO roleaccess (roleID, moduleID, AccessType) VALUES (1, @p0, @p1), (1, @p2, @p3), (1, @p4, NULL)",
-              UserAccess.QObjModules.SalesOrder, "FullAccess", UserAccess.QObjModules.Delivery, "ReadOnly", UserAccess.QObjModules.Returns)
+        Query("INSERT INTO roles (roleID) VALUES (@p0)", 1)
+        Query("INSERT INTO users (userID, usercd, roleID) VALUES (@p0, @p1, @p0)", 1, "clerk")
+        Query("INSERT INTO roleaccess (roleID, moduleID, AccessType) VALUES (@p5, @p0, @p1), (@p5, @p2, @p3), (@p5, @p4, NULL)",
+              UserAccess.QObjModules.SalesOrder, "FullAccess", UserAccess.QObjModules.Delivery, "ReadOnly", UserAccess.QObjModules.Returns, 1)
     End Sub
 
     <Fact>

@@ -4,16 +4,16 @@ Public Class SendNotificationTests
     ' clerk's sales orders follow template 1: stage 10 (approvers one and two), then stage 20
     ' (approver three).
     Public Sub New()
-        Query("INSERT INTO users (userID, usercd) VALUES (1, @p0), (2, @p1), (3, @p2), (4, @p3), (5, @p4)",
-              "clerk", "one", "two", "three", "nobody")
-        Query("INSERT INTO appTemplate (wtmCode, conds, isactive) VALUES (1, 'N', 1)")
-        Query("INSERT INTO apptemp1 (wtmCode, userID) VALUES (1, 1)")
-        Query("INSERT INTO apptemp2 (wtmCode, wstCode, SortID) VALUES (1, 10, 1), (1, 20, 2)")
-        Query("INSERT INTO apptemp3 (wtmCode, transType) VALUES (1, @p0)", UserAccess.QObjModules.SalesOrder)
-        Query("INSERT INTO appstage (wstCode, MaxReqr, MaxRejReqr) VALUES (10, 2, 1), (20, 1, 1)")
-        Query("INSERT INTO appstagel (wstCode, userID) VALUES (10, 2), (10, 3), (20, 4)")
-        Query("INSERT INTO menu (menuID, tableHeader) VALUES (@p0, 'salesorder')", UserAccess.QObjModules.SalesOrder)
-        Query("INSERT INTO salesorder (draftNo, documentDate, totalBeforeDiscount, approvalStat) VALUES (@p0, '2026-12-01', 100, 0)", "D1")
+        Query("INSERT INTO users (userID, usercd) VALUES (@p0, @p1), (@p2, @p3), (@p4, @p5), (@p6, @p7), (@p8, @p9)",
+              1, "clerk", 2, "one", 3, "two", 4, "three", 5, "nobody")
+        Query("INSERT INTO appTemplate (wtmCode, conds, isactive) VALUES (@p0, @p1, @p0)", 1, "N")
+        Query("INSERT INTO apptemp1 (wtmCode, userID) VALUES (@p0, @p0)", 1)
+        Query("INSERT INTO apptemp2 (wtmCode, wstCode, SortID) VALUES (@p0, @p1, @p0), (@p0, @p2, @p3)", 1, 10, 20, 2)
+        Query("INSERT INTO apptemp3 (wtmCode, transType) VALUES (@p0, @p1)", 1, UserAccess.QObjModules.SalesOrder)
+        Query("INSERT INTO appstage (wstCode, MaxReqr, MaxRejReqr) VALUES (@p0, @p1, @p2), (@p3, @p2, @p2)", 10, 2, 1, 20)
+        Query("INSERT INTO appstagel (wstCode, userID) VALUES (@p0, @p1), (@p0, @p2), (@p3, @p4)", 10, 2, 3, 20, 4)
+        Query("INSERT INTO menu (menuID, tableHeader) VALUES (@p0, @p1)", UserAccess.QObjModules.SalesOrder, "salesorder")
+        Query("INSERT INTO salesorder (draftNo, documentDate, totalBeforeDiscount, approvalStat) VALUES (@p0, @p1, @p2, @p3)", "D1", New DateTime(2026, 12, 1), 100, 0)
     End Sub
 
     <Fact>
@@ -41,7 +41,7 @@ Public Class SendNotificationTests
 
     <Fact>
     Public Sub DraftAtStageOneGoesToStageTwo()
-        Query("UPDATE salesorder SET approvalStat = 1, currentStage = 1")
+        Query("UPDATE salesorder SET approvalStat = @p0, currentStage = @p0", 1)
         Assert.Equal(0, Access.SendNotification("clerk", UserAccess.QObjModules.SalesOrder, "D1", "Next", DbName))
 
         Dim sent = Query("SELECT toUserID, CurrStep FROM appstatus")

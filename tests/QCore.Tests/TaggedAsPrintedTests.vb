@@ -2,8 +2,8 @@ Public Class TaggedAsPrintedTests
     Inherits DatabaseTest
 
     Public Sub New()
-        Query("INSERT INTO menu (menuID, tableHeader) VALUES (@p0, 'salesorder'), (@p1, '')",
-              UserAccess.QObjModules.SalesOrder, UserAccess.QObjModules.Delivery)
+        Query("INSERT INTO menu (menuID, tableHeader) VALUES (@p0, @p1), (@p2, @p3)",
+              UserAccess.QObjModules.SalesOrder, "salesorder", UserAccess.QObjModules.Delivery, "")
         Query("INSERT INTO salesorder (transNo) VALUES (@p0)", "SO1")
     End Sub
 
