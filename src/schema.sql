@@ -47,7 +47,7 @@ CREATE TABLE apptemp3 (
     transType INT NOT NULL
 );
 
--- The template's conditions.
+-- The template's conditions. opValue holds its number from the 5th character on.
 CREATE TABLE apptemp4 (
     wtmCode INT NOT NULL,
     CondId INT NOT NULL,

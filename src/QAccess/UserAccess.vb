@@ -103,7 +103,7 @@ Public Class UserAccess
                                 t0.conds, 
                                 t4.CondId, 
                                 t4.opCode, 
-                                t4.opValue
+                                SUBSTRING(t4.opValue, 5, 12) AS opValue
                          FROM appTemplate t0 
                          JOIN apptemp1 t1 ON t0.wtmCode = t1.wtmcode
                          JOIN apptemp3 t3 ON t0.wtmCode = t3.wtmcode
