@@ -270,22 +270,22 @@ Public Class UserAccess
                     If DR("conds") = "Y" Then
 
 
-                        ' This reads the conditions of every template, not just this one. opValue
-                        ' is cut to 12 characters starting at the 5th, and the result must convert
-                        ' with CDbl.
+                        ' This reads the conditions of this template only. opValue is cut to 12
+                        ' characters starting at the 5th, and the result must convert with CDbl.
                         sqlStmt = "SELECT WtmCode, " &
                                   "       CondId, " &
                                   "       opCode, " &
                                   "       SUBSTRING(opValue, 5, 12) AS opValue " &
-                                  "FROM apptemp4 "
+                                  "FROM apptemp4 " &
+                                  "WHERE WtmCode = '" & DR("wtmcode") & "' "
                         DS1 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
 
                         If DS1.Rows.Count > 0 Then
                             For Each DR1 In DS1.Rows
                                 Dim total As Double = DR2("totalBeforeDiscount")
 
-                                ' Each line overwrites WtmCode, so the last line's comparison
-                                ' decides WtmCode. SortID stays 2 once any line exceeds the limit.
+                                ' The first line over the limit sets SortID 2 and WtmCode and ends
+                                ' the scan; if no line is over, WtmCode is the user's template.
                                 If DR1("opCode") = "1" Then 'Discount.
                                     sqlStmt = "SELECT discount  " &
                                              "FROM salesorderl " &
@@ -304,6 +304,7 @@ Public Class UserAccess
                                                 ' outside the Try, and the exception leaves the
                                                 ' method.
                                                 WtmCode = DS1.Rows(0)("WtmCode")
+                                                Exit For
                                             Else
                                                 WtmCode = DR("wtmcode")
                                             End If
