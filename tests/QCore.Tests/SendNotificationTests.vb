@@ -6,7 +6,7 @@ Public Class SendNotificationTests
     Public Sub New()
         Query("INSERT INTO users (userID, usercd) VALUES (@p0, @p1), (@p2, @p3), (@p4, @p5), (@p6, @p7), (@p8, @p9)",
               1, "clerk", 2, "one", 3, "two", 4, "three", 5, "nobody")
-        Query("INSERT INTO appTemplate (wtmCode, conds, isactive) VALUES (@p0, @p1, @p0)", 1, "N")
+        Query("INSERT INTO appTemplate (wtmCode, conds, isactive) VALUES (@p0, @p1, @p0), (@p2, @p3, @p0)", 1, "N", 2, "Y")
         Query("INSERT INTO apptemp1 (wtmCode, userID) VALUES (@p0, @p0)", 1)
         Query("INSERT INTO apptemp2 (wtmCode, wstCode, SortID) VALUES (@p0, @p1, @p0), (@p0, @p2, @p3), (@p3, @p4, @p3)", 1, 10, 20, 2, 30)
         Query("INSERT INTO apptemp3 (wtmCode, transType) VALUES (@p0, @p1)", 1, UserAccess.QObjModules.SalesOrder)
@@ -58,8 +58,7 @@ Public Class SendNotificationTests
     Public Sub DraftInApprovalFollowsOnlyItsOwnTemplatesConditions()
         ' Template 2's total condition would send the draft to template 2's stage 2; clerk's own
         ' condition moves it to stage 2 of template 1.
-        Query("UPDATE appTemplate SET conds = @p0", "Y")
-        Query("INSERT INTO appTemplate (wtmCode, conds) VALUES (@p0, @p1)", 2, "Y")
+        Query("UPDATE appTemplate SET conds = @p0 WHERE wtmCode = @p1", "Y", 1)
         Query("INSERT INTO apptemp4 (wtmCode, CondId, opCode, opValue) VALUES (@p0, @p0, @p1, @p2), (@p1, @p0, @p3, @p4)", 1, 2, "Max 0", 4, "Max 1000")
         Assert.Equal({1, 4}, SendOnFromStageOne("WtmCode, toUserID"))
     End Sub
@@ -68,7 +67,7 @@ Public Class SendNotificationTests
     Public Sub LineOverTheDiscountLimitRoutesTheDraftThoughALaterLineIsUnder()
         ' The discount lookup names template 2, whose discount condition is the first stored, so a
         ' line over the limit sends the draft to template 2's stage 2.
-        Query("UPDATE appTemplate SET conds = @p0", "Y")
+        Query("UPDATE appTemplate SET conds = @p0 WHERE wtmCode = @p1", "Y", 1)
         Query("INSERT INTO apptemp4 (wtmCode, CondId, opCode, opValue) VALUES (@p0, @p1, @p1, @p2), (@p1, @p1, @p1, @p2)", 2, 1, "Max 10")
         Query("INSERT INTO salesorderl (transNo, discount) VALUES (@p0, @p1), (@p0, @p2)", "D1", 15, 5)
         Assert.Equal({2, 5}, SendOnFromStageOne("WtmCode, toUserID"))
