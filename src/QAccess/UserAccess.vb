@@ -3,7 +3,7 @@ Imports DRARITEC_Core
 
 Namespace QAccess
 Public Class UserAccess
-    Private QObJCommon As New QCommon
+    Private QObjCommon As New QCommon
     ''' <summary>
     ''' These values are compared with stored module IDs in roleaccess, apptemp3.transType and
     ''' menu.menuID, and are written to appstatus.ObjType and AlertNotification.fromModuleID, so
@@ -75,7 +75,7 @@ Public Class UserAccess
                   "Where u.usercd='" & Replace(usercd, "'", "''") & "'   " &
                   " and ra.moduleID = '" & moduleID & "' "
 
-        DS = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+        DS = QObjCommon.GetSQLQuery(sqlStmt, dbName)
         For Each DR In DS.Rows
             Select Case DR("AccessType")
                 Case "ReadOnly"
@@ -113,7 +113,7 @@ Public Class UserAccess
                          AND u.usercd = '" & Replace(usercd, "'", "''") & "'
                          AND t3.transType = '" & moduleID & "' "
 
-        DS = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+        DS = QObjCommon.GetSQLQuery(sqlStmt, dbName)
 
         For Each DR In DS.Rows
             If DR("conds") = "N" Then
@@ -125,7 +125,7 @@ Public Class UserAccess
                                              FROM salesorderl 
                                              WHERE transNo = '" & Replace(transNo, "'", "''") & "' 
                                              AND usercd = '" & Replace(usercd, "'", "''") & "' "
-                        DS_ApproverDiscountRate = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                        DS_ApproverDiscountRate = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                         If DS_ApproverDiscountRate.Rows.Count > 0 Then
                             For Each DR_ApproverDiscountRate In DS_ApproverDiscountRate.Rows
                                 ' Strictly greater: a discount of 15 against an opValue of 10
@@ -162,7 +162,7 @@ Public Class UserAccess
                               "Where transno = '" & Replace(transNo, "'", "''") & "' " &
                               "   and ifnull(IsPrinted,0) = 0 "
             Try
-                QObJCommon.RunSQL(sqlStmt, dbName)
+                QObjCommon.RunSQL(sqlStmt, dbName)
                 Return True
 
             Catch ex As Exception
@@ -190,7 +190,7 @@ Public Class UserAccess
                           "Where menuID = '" & moduleID & "' "
 
 
-        DS = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+        DS = QObjCommon.GetSQLQuery(sqlStmt, dbName)
         For Each DR In DS.Rows
             ret = DR("tableHeader")
         Next
@@ -214,7 +214,7 @@ Public Class UserAccess
 
 
         sqlStmt = "SELECT IFNULL(departmentCode, '') AS departmentCode FROM users WHERE usercd = '" & Replace(usercd, "'", "''") & "'"
-        DSAll = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+        DSAll = QObjCommon.GetSQLQuery(sqlStmt, dbName)
         If DSAll.Rows.Count > 0 Then
             currentDept = DSAll.Rows(0)("departmentCode").ToString()
         End If
@@ -233,7 +233,7 @@ Public Class UserAccess
                     " and t3.transType = '" & moduleID & "' "
 
 
-        DS = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+        DS = QObjCommon.GetSQLQuery(sqlStmt, dbName)
         For Each DR In DS.Rows
             Dim DS1 As New DataTable
             Dim ToUserID As String = ""
@@ -255,7 +255,7 @@ Public Class UserAccess
                         "FROM " & GetTable(moduleID, dbName) & " " &
                         " Where draftNo = '" & Replace(transNo, "'", "''") & "' "
 
-            DS2 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+            DS2 = QObjCommon.GetSQLQuery(sqlStmt, dbName)
 
             ' If no draft row exists, SortID stays 0 and WtmCode stays empty. The recipient query
             ' below then runs with those values.
@@ -278,7 +278,7 @@ Public Class UserAccess
                                   "       SUBSTRING(opValue, 5, 12) AS opValue " &
                                   "FROM apptemp4 " &
                                   "WHERE WtmCode = '" & DR("wtmcode") & "' "
-                        DS1 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                        DS1 = QObjCommon.GetSQLQuery(sqlStmt, dbName)
 
                         If DS1.Rows.Count > 0 Then
                             For Each DR1 In DS1.Rows
@@ -290,7 +290,7 @@ Public Class UserAccess
                                     sqlStmt = "SELECT discount  " &
                                              "FROM salesorderl " &
                                              "WHERE transNo = '" & Replace(transNo, "'", "''") & "' "
-                                    DSAll = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                                    DSAll = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                                     If DSAll.Rows.Count > 0 Then
                                         For Each dr_rate In DSAll.Rows
                                             If CDbl(dr_rate("discount")) > CDbl(DR1("opValue")) Then
@@ -298,7 +298,7 @@ Public Class UserAccess
                                                 ' Reassigning DS1 does not affect the loop in
                                                 ' progress, because For Each already holds the
                                                 ' earlier Rows collection.
-                                                DS1 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                                                DS1 = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                                                 SortID = 2
                                                 ' If no template has this opCode, Rows(0) throws
                                                 ' outside the Try, and the exception leaves the
@@ -315,7 +315,7 @@ Public Class UserAccess
                                     ' to stage 2.
                                     If total <= CDbl(DR1("opValue")) Then
                                         sqlStmt = "SELECT WtmCode FROM apptemp4 WHERE opCode = '" & DR1("opCode") & "'"
-                                        DS1 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                                        DS1 = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                                         SortID = 2
                                         WtmCode = DS1.Rows(0)("WtmCode")
                                     Else
@@ -366,7 +366,7 @@ Public Class UserAccess
 
 
             Dim WstCode As String = ""
-            DS1 = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+            DS1 = QObjCommon.GetSQLQuery(sqlStmt, dbName)
 
             For Each DR1 In DS1.Rows
                 WstCode = DR1("wstcode")
@@ -400,7 +400,7 @@ Public Class UserAccess
                                 "   '" & DR1("MaxRejReqr") & "' " & _
                                 ") "
 
-                    QObJCommon.RunSQL(sqlStmt, dbName)
+                    QObjCommon.RunSQL(sqlStmt, dbName)
 
                     'After insertion into appstatus, insert the alert notification.
 
@@ -414,7 +414,7 @@ Public Class UserAccess
                               "Order by WddCode desc " &
                               "Limit 1 "
 
-                    DS_appstatus = QObJCommon.GetSQLQuery(sqlStmt, dbName)
+                    DS_appstatus = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                     For Each DR_appstatus In DS_appstatus.Rows
                         appStatusWddCode = CLng(CDbl(DR_appstatus("WddCode")))
                     Next
@@ -449,7 +449,7 @@ Public Class UserAccess
                                   "    '" & appStatusWddCode & "' " &
                                   ") "
 
-                    QObJCommon.RunSQL(sqlStmt, dbName)
+                    QObjCommon.RunSQL(sqlStmt, dbName)
 
                 Catch ex As Exception
                     ' The first failure returns immediately. Rows already inserted for earlier
@@ -466,7 +466,7 @@ Public Class UserAccess
                          "   noOfStages = '" & noOfStages & "', " &
                          "  currentStage = '" & SortID & "' " &
                          "Where draftno = '" & Replace(transNo, "'", "''") & "' "
-            QObJCommon.RunSQL(sqlStmt, dbName)
+            QObjCommon.RunSQL(sqlStmt, dbName)
             Return 0
         Next
         ' No active template matched, so nothing was sent or updated.
@@ -514,7 +514,7 @@ Public Class UserAccess
               "    '" & 0 & "' " &
               ") "
 
-            QObJCommon.RunSQL(sqlStmt, dbName)
+            QObjCommon.RunSQL(sqlStmt, dbName)
 
             Return 0
 
