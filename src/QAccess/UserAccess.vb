@@ -150,7 +150,6 @@ Public Class UserAccess
     ''' </summary>
     Function TaggedAsPrinted(ByVal moduleID As QObjModules, ByVal transNo As String, ByVal usercd As String, ByVal dbName As String) As Boolean
         Dim sqlStmt As String = ""
-        Dim DS As New DataTable
         Dim Tbl As String = GetTable(moduleID, dbName)
 
         ' An empty table name from menu skips the update entirely.
@@ -207,7 +206,6 @@ Public Class UserAccess
                                           ByVal remarks As String, ByVal dbName As String) As Integer
 
         Dim sqlStmt As String = ""
-        Dim WddCode As String = ""
         Dim currentDept As String = ""
         Dim DS As New DataTable
         Dim DSAll As New DataTable
@@ -236,7 +234,6 @@ Public Class UserAccess
         DS = QObjCommon.GetSQLQuery(sqlStmt, dbName)
         For Each DR In DS.Rows
             Dim DS1 As New DataTable
-            Dim ToUserID As String = ""
             Dim WtmCode As String = ""
             Dim DS2 As New DataTable
             Dim noOfStages As Integer = 0
@@ -416,7 +413,7 @@ Public Class UserAccess
 
                     DS_appstatus = QObjCommon.GetSQLQuery(sqlStmt, dbName)
                     For Each DR_appstatus In DS_appstatus.Rows
-                        appStatusWddCode = CLng(CDbl(DR_appstatus("WddCode")))
+                        appStatusWddCode = CLng(DR_appstatus("WddCode"))
                     Next
 
                     ' WddCode ties the alert to its appstatus row. A new alert starts unopened (0)
@@ -482,7 +479,6 @@ Public Class UserAccess
                                          Optional ByVal moduleID As QObjModules = Nothing, Optional ByVal transNo As String = "") As Integer
 
         Dim sqlStmt As String = ""
-        Dim DS As New DataTable
 
         Try
 
@@ -511,7 +507,7 @@ Public Class UserAccess
               "    '1', " &
               "    '" & moduleID & "', " &
               "    '" & Replace(transNo, "'", "''") & "', " &
-              "    '" & 0 & "' " &
+              "    '0' " &
               ") "
 
             QObjCommon.RunSQL(sqlStmt, dbName)
