@@ -9,7 +9,7 @@ Public Class QCoreUsers
     ''' <summary>
     ''' userCD and usernm arrive as Decimal and are stored as their string form.
     ''' </summary>
-    Public Sub AddUser(ByVal userID As String, ByVal userCD As [Decimal], ByVal usernm As [Decimal], ByVal brCode As String, ByVal pswrd As String)
+    Public Sub AddUser(ByVal userID As String, ByVal userCD As Decimal, ByVal usernm As Decimal, ByVal brCode As String, ByVal pswrd As String)
         Users.Add(New User(userID, CStr(userCD), CStr(usernm), brCode, pswrd))
     End Sub
 
