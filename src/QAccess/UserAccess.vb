@@ -238,7 +238,7 @@ Public Class UserAccess
             Dim DS2 As New DataTable
             Dim noOfStages As Integer = 0
             Dim SortID As Integer = 0
-            Dim dueDate As Date?
+            Dim docDate As Date?
 
             noOfStages = DR("noofStage")
 
@@ -335,9 +335,9 @@ Public Class UserAccess
 
                 ' A non-date documentDate is stored as SQL null in DocDate.
                 If IsDate(DR2("documentDate")) Then
-                    dueDate = CDate(DR2("documentDate"))
+                    docDate = CDate(DR2("documentDate"))
                 Else
-                    dueDate = Nothing
+                    docDate = Nothing
                 End If
 
                 ' Only the first draft row is used.
@@ -387,7 +387,7 @@ Public Class UserAccess
                                 "    '" & DR1("fromuserID") & "', " & _
                                 "   '" & Replace(transNo, "'", "''") & "', " & _
                                 "   '" & moduleID & "', " & _
-                                "   " & IIf(IsDate(dueDate), "'" & Format(dueDate, "yyyy-MM-dd") & "'", "null") & ", " & _
+                                "   " & IIf(IsDate(docDate), "'" & Format(docDate, "yyyy-MM-dd") & "'", "null") & ", " & _
                                 "   '" & WstCode & "', " & _
                                 "   'P', " & _
                                 "   '" & Replace(remarks, "'", "''") & "', " & _
